@@ -566,12 +566,12 @@ Public Module Mallados
     End Sub
     '*******************************************************************
     '*******************************************************************
-    Private Sub escriu_global(ByVal numfich As Integer, ByVal tria() As Int32)
+    Private Sub escriu_global(ByVal numfich As Integer, ByVal tria() As Int32, ByVal abac() As d_ulista)
 
         'Aplica rotaciones 
         Dim ttria, tlinf, tlinp As String
         ' The same write-back for one global mesh, on a file number that is already open. Code -1
-        ' is skipped, 0 is the zone on <capa>_STR, and n > 0 is drop panel abacos.lista(n - 1) on
+        ' is skipped, 0 is the zone on <capa>_STR, and n > 0 is the wall's drop panel abac(n - 1) on
         ' <capa>_STR_ABAC. Each triangle writes its line type before its layer, the reverse of
         ' escriu.
         Dim capa_aba, capa_str As String
@@ -607,7 +607,7 @@ Public Module Mallados
                     ttria = capa_aba
                     ' A drop panel's line type keeps the first four '_'-separated fields of its
                     ' tlin, so tlin must have at least four.
-                    vTlin = abacos.lista(tria(i) - 1).tlin.Split("_")
+                    vTlin = abac(tria(i) - 1).tlin.Split("_")
                     tlinp = vTlin(0) & "_" & vTlin(1) & "_" & vTlin(2) & "_" & vTlin(3)
                 End If
 
@@ -2538,6 +2538,69 @@ Public Module Mallados
         Return lanza_mallas
 
     End Function
+    '**************************************************************
+    '**************************************************************
+    Private Sub genera_1_malla(ByVal numfich As Integer, ByVal malla As d_malla)
+
+        ' Meshes one wall as Mallado("Detallado") meshes its zone. The wall's outline, holes, drop
+        ' panels and nodes are scaled by 100, as leer_fichero does, and turned into the wall's
+        ' plane. Drop panel i of malla.abac gives code i + 1 in tipo_triang_G.
+        Dim i, j As Integer
+        Dim tipo_vert() As Int32
+
+        capa_malla = malla.contorn(0).capa
+        Tlin_malla = malla.contorn(0).tlin
+        n_nodi = malla.n_nodINT
+        n_vuit = malla.n_huecos
+        n_abac = malla.n_abac
+        n_vig = 0
+
+        ReDim v_entorn(malla.contorn(0).n_vertex, 3)
+        v_entorn(0, 1) = malla.contorn(0).n_vertex
+        For i = 1 To malla.contorn(0).n_vertex
+            v_entorn(i, 1) = malla.contorn(0).vertex(i - 1).X * 100
+            v_entorn(i, 2) = malla.contorn(0).vertex(i - 1).Y * 100
+            v_entorn(i, 3) = malla.contorn(0).vertex(i - 1).Z * 100
+        Next
+        ReDim v_nodi(n_nodi, 3)
+        For i = 1 To n_nodi
+            v_nodi(i, 1) = malla.nodos(i - 1).X * 100
+            v_nodi(i, 2) = malla.nodos(i - 1).Y * 100
+            v_nodi(i, 3) = malla.nodos(i - 1).Z * 100
+        Next
+        ReDim v_vuit(n_vuit, 20000, 3)
+        For j = 1 To n_vuit
+            v_vuit(j, 0, 1) = malla.hueco(j - 1).n_vertex
+            For i = 1 To malla.hueco(j - 1).n_vertex
+                v_vuit(j, i, 1) = malla.hueco(j - 1).vertex(i - 1).X * 100
+                v_vuit(j, i, 2) = malla.hueco(j - 1).vertex(i - 1).Y * 100
+                v_vuit(j, i, 3) = malla.hueco(j - 1).vertex(i - 1).Z * 100
+            Next
+        Next
+        ReDim v_abac(n_abac, 20000, 3)
+        For j = 1 To n_abac
+            v_abac(j, 0, 1) = malla.abac(j - 1).n_vertex
+            For i = 1 To malla.abac(j - 1).n_vertex
+                v_abac(j, i, 1) = malla.abac(j - 1).vertex(i - 1).X * 100
+                v_abac(j, i, 2) = malla.abac(j - 1).vertex(i - 1).Y * 100
+                v_abac(j, i, 3) = malla.abac(j - 1).vertex(i - 1).Z * 100
+            Next
+        Next
+
+        busca_plaxyz(0)
+        cambia_v_nodi()
+        cambia_v_vuit()
+        cambia_v_abac()
+
+        pre_mallado()
+        re_mallado(n_triang)
+        ReDim tipo_vert(n_triang)
+        tipo_triang_G(n_triang, tipo_vert)
+        refina_nods(n_triang, tipo_vert)
+        escriu_global(numfich, tipo_vert, malla.abac)
+        Erase tipo_vert
+
+    End Sub
     '**************************************************************
     '**************************************************************
     Private Function InCircle(ByRef xp As Single, ByRef yp As Single, ByRef x1 As Single, ByRef y1 As Single, ByRef x2 As Single, ByRef y2 As Single, ByRef x3 As Single, ByRef y3 As Single, ByRef xc As Single, ByRef yc As Single, ByRef r As Single) As Boolean

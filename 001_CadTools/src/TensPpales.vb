@@ -32,9 +32,9 @@ Module TensPpales
     Private tempDir As String = My.Computer.FileSystem.SpecialDirectories.Temp
 
     ''' <summary>
-    ''' Reads tensor.ddd from the temp folder and overwrites tensor.rrr there with twelve lines.
-    ''' First come the three principal stresses in descending order, then the three components each
-    ''' of U1, U2 and U3.
+    ''' Reads tensor.ddd from the temp folder and, when its header matches, overwrites tensor.rrr
+    ''' there with twelve lines. First come the three principal stresses in descending order, then
+    ''' the three components each of U1, U2 and U3. Another header leaves tensor.rrr as it was.
     ''' </summary>
     Public Sub CalculaValoresPrincipales()
         Dim i As Integer
@@ -44,9 +44,8 @@ Module TensPpales
         fichero_datos = "\tensor.ddd"
         fichero_resultados = "\tensor.rrr"
 
-        ' If the header does not match, the six components keep their previous module values, zero
-        ' on the first call, and the rest still runs.
         leer_datos(tempDir, fichero_datos)
+        If lecturaOK = False Then Return
 
         ' Definimos el tensor de tensiones como una matriz de 3x3
         ReDim matriz_tensor(3, 3)
