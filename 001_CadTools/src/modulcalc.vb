@@ -310,8 +310,19 @@ Module Modulcalc
                 historia(31, 1) = 8
         End Select
     End Sub
+    ''' <summary>
+    ''' Frames the beam for dib_diagr: param(0) is the beam's total length, param(1) the horizontal
+    ''' scale in pixels per unit of length, so that the beam spans 700 pixels, and param(2) the
+    ''' horizontal origin of the drawing in pixels.
+    ''' </summary>
     Public Sub encuadre(ByRef nva As Short, ByRef vanos As Single(,))
-
+        Dim va As Short
+        ReDim param(2)
+        For va = 1 To nva
+            param(0) = param(0) + vanos(va, 1)
+        Next
+        param(1) = 700 / param(0)
+        param(2) = 50
     End Sub
 
     ''' <summary>
@@ -2131,8 +2142,60 @@ Module Modulcalc
     End Function
 
 
+    ''' <summary>
+    ''' Shows a window with the beam's axis on encuadre's frame and a mark at each support. Under
+    ''' it come the moment envelope (momcal columns 4 and 5, positive downwards) and the shear
+    ''' (tallcal) at the 37 points of each span, each scaled to its largest value. Returns when the
+    ''' user closes the window.
+    ''' </summary>
     Public Sub dib_diagr(ByRef datg() As Single, ByRef vanos(,) As Single, ByRef momcal(,,) As Single, ByRef tallcal(,) As Single)
+        Dim va, pt, col As Short
+        Dim x0, mmax, tmax As Single
+        Dim linea(36) As PointF
+        Dim lamina As New Bitmap(800, 460)
+        Dim g As Graphics = Graphics.FromImage(lamina)
+        Dim ventana As New Form
 
+        ' The scales start at 1, so a beam without load still draws flat lines.
+        mmax = 1
+        tmax = 1
+        For va = 1 To CShort(datg(0))
+            For pt = 0 To 36
+                mmax = Math.Max(mmax, Math.Max(Math.Abs(momcal(va, 4, pt)), Math.Abs(momcal(va, 5, pt))))
+                tmax = Math.Max(tmax, Math.Abs(tallcal(va, pt)))
+            Next
+        Next
+
+        g.Clear(Color.White)
+        g.DrawLine(Pens.Black, param(2), 40, param(2) + param(0) * param(1), 40)
+        g.DrawLine(Pens.Gray, param(2), 200, param(2) + param(0) * param(1), 200)
+        g.DrawLine(Pens.Gray, param(2), 360, param(2) + param(0) * param(1), 360)
+        g.DrawString("Momentos (máx. " & (mmax / 100).ToString("0.00") & ")", SystemFonts.DefaultFont, Brushes.Blue, 5, 90)
+        g.DrawString("Cortantes (máx. " & (tmax / 100).ToString("0.00") & ")", SystemFonts.DefaultFont, Brushes.Red, 5, 270)
+        x0 = param(2)
+        g.DrawPolygon(Pens.Black, {New PointF(x0, 40), New PointF(x0 - 6, 52), New PointF(x0 + 6, 52)})
+        For va = 1 To CShort(datg(0))
+            For col = 4 To 5
+                For pt = 0 To 36
+                    linea(pt) = New PointF(x0 + pt * vanos(va, 1) * param(1) / 36, 200 + 80 * momcal(va, col, pt) / mmax)
+                Next
+                g.DrawLines(Pens.Blue, linea)
+            Next
+            For pt = 0 To 36
+                linea(pt) = New PointF(x0 + pt * vanos(va, 1) * param(1) / 36, 360 - 80 * tallcal(va, pt) / tmax)
+            Next
+            g.DrawLines(Pens.Red, linea)
+            x0 = x0 + vanos(va, 1) * param(1)
+            g.DrawPolygon(Pens.Black, {New PointF(x0, 40), New PointF(x0 - 6, 52), New PointF(x0 + 6, 52)})
+        Next
+        g.Dispose()
+
+        ventana.Text = "Diagramas de momentos y cortantes"
+        ventana.ClientSize = lamina.Size
+        ventana.BackgroundImage = lamina
+        ventana.ShowDialog()
+        ventana.Dispose()
+        lamina.Dispose()
     End Sub
 
     ''' <summary>
