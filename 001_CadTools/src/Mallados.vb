@@ -2545,7 +2545,7 @@ Public Module Mallados
         ' Meshes one wall as Mallado("Detallado") meshes its zone. The wall's outline, holes, drop
         ' panels and nodes are scaled by 100, as leer_fichero does, and turned into the wall's
         ' plane. Drop panel i of malla.abac gives code i + 1 in tipo_triang_G.
-        Dim i, j As Integer
+        Dim i As Integer
         Dim tipo_vert() As Int32
 
         capa_malla = malla.contorn(0).capa
@@ -2568,24 +2568,8 @@ Public Module Mallados
             v_nodi(i, 2) = malla.nodos(i - 1).Y * 100
             v_nodi(i, 3) = malla.nodos(i - 1).Z * 100
         Next
-        ReDim v_vuit(n_vuit, 20000, 3)
-        For j = 1 To n_vuit
-            v_vuit(j, 0, 1) = malla.hueco(j - 1).n_vertex
-            For i = 1 To malla.hueco(j - 1).n_vertex
-                v_vuit(j, i, 1) = malla.hueco(j - 1).vertex(i - 1).X * 100
-                v_vuit(j, i, 2) = malla.hueco(j - 1).vertex(i - 1).Y * 100
-                v_vuit(j, i, 3) = malla.hueco(j - 1).vertex(i - 1).Z * 100
-            Next
-        Next
-        ReDim v_abac(n_abac, 20000, 3)
-        For j = 1 To n_abac
-            v_abac(j, 0, 1) = malla.abac(j - 1).n_vertex
-            For i = 1 To malla.abac(j - 1).n_vertex
-                v_abac(j, i, 1) = malla.abac(j - 1).vertex(i - 1).X * 100
-                v_abac(j, i, 2) = malla.abac(j - 1).vertex(i - 1).Y * 100
-                v_abac(j, i, 3) = malla.abac(j - 1).vertex(i - 1).Z * 100
-            Next
-        Next
+        carga_lista(v_vuit, malla.hueco, n_vuit)
+        carga_lista(v_abac, malla.abac, n_abac)
 
         busca_plaxyz(0)
         cambia_v_nodi()
@@ -2599,6 +2583,25 @@ Public Module Mallados
         refina_nods(n_triang, tipo_vert)
         escriu_global(numfich, tipo_vert, malla.abac)
         Erase tipo_vert
+
+    End Sub
+    '**************************************************************
+    '**************************************************************
+    Private Sub carga_lista(ByRef v(,,) As Double, ByVal lista() As d_ulista, ByVal n As Integer)
+
+        ' Loads the first n outlines of lista into v as leer_fichero loads holes and drop panels:
+        ' the vertex count in (j, 0, 1) and the vertices, scaled by 100, in rows 1..count.
+        Dim i, j As Integer
+
+        ReDim v(n, 20000, 3)
+        For j = 1 To n
+            v(j, 0, 1) = lista(j - 1).n_vertex
+            For i = 1 To lista(j - 1).n_vertex
+                v(j, i, 1) = lista(j - 1).vertex(i - 1).X * 100
+                v(j, i, 2) = lista(j - 1).vertex(i - 1).Y * 100
+                v(j, i, 3) = lista(j - 1).vertex(i - 1).Z * 100
+            Next
+        Next
 
     End Sub
     '**************************************************************
