@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' Runs CadTools.exe as the CAD program does: the data file goes into a temp folder of its own,
 ''' TMPDIR points at it, and the job's word is the one argument.

@@ -1,5 +1,3 @@
-Imports ExportarSAP
-
 ''' <summary>
 ''' Calls Exportar.Architrave2SAP with a path, as the Architrave program does.
 ''' </summary>
