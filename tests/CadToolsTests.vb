@@ -12,6 +12,8 @@ Public Class CadToolsTests
         inicio.EnvironmentVariables("TMPDIR") = carpeta
         inicio.EnvironmentVariables("MONO_IOMAP") = "all"
         Using proceso As Process = Process.Start(inicio)
+            ' A job that hangs is stopped, and fails its test, after a minute.
+            If Not proceso.WaitForExit(60000) Then proceso.Kill()
             salida = proceso.StandardOutput.ReadToEnd()
             proceso.WaitForExit()
             Return proceso.ExitCode
@@ -24,6 +26,18 @@ Public Class CadToolsTests
 
     Private Function Lee(ByVal fichero As String) As String()
         Return File.ReadAllLines(Path.Combine(carpeta, fichero))
+    End Function
+
+    ''' <summary>
+    ''' Runs Forjado on a beam of sections 11, 30, 70 and 5, strengths 250 and 5100, shear factor
+    ''' 1.6, supports 30 wide, no point loads and minimum diameter 8, and returns AveForj.rrr.
+    ''' </summary>
+    Private Function Forjado(ByVal luces() As Double, ByVal permanente() As Double, ByVal variable() As Double, ByVal inicio As String, ByVal fin As String) As Double()
+        Dim ceros() As Object = Enumerable.Repeat(CObj(0), 2 * luces.Length).ToArray()
+        Escribe("AveForj.ddd", New Object() {"VIGA", luces.Length, 11, 30, 70, 5, 250, 5100, 1.6, "SIMETRICA"}.Concat(luces.Cast(Of Object)).Concat(
+            Enumerable.Repeat(CObj(30), luces.Length + 1)).Concat(permanente.Cast(Of Object)).Concat(variable.Cast(Of Object)).Concat(ceros).Concat({inicio, fin, 8}).ToArray())
+        Assert.Equal(0, Lanza("Forjado"))
+        Return Lee("AveForj.rrr").Select(Function(l) Double.Parse(l, CultureInfo.CurrentCulture)).ToArray()
     End Function
 
     ''' <summary>A closed outline: its vertices as X, Y, Z lines, the first repeated at the end.</summary>
@@ -47,10 +61,10 @@ Public Class CadToolsTests
     <Fact>
     Public Sub Tensiones_da_los_valores_y_direcciones_principales()
         ' The tensor is 27 q1q1' + 18 q2q2' + 9 q3q3' with q1 = (1,2,2)/3, q2 = (2,1,-2)/3 and
-        ' q3 = (2,-2,1)/3. The sign rule leaves q2 and q3 as they are.
+        ' q3 = (2,-2,1)/3. The sign rule makes each third component positive, so q2 is turned.
         Escribe("tensor.ddd", "FICHERO DE DATOS MATRIZ TENSIONES", 15, 18, 21, 6, 0, 6)
         Assert.Equal(0, Lanza("Tensiones"))
-        Dim esperado() As Double = {27, 18, 9, 1 / 3, 2 / 3, 2 / 3, 2 / 3, 1 / 3, -2 / 3, 2 / 3, -2 / 3, 1 / 3}
+        Dim esperado() As Double = {27, 18, 9, 1 / 3, 2 / 3, 2 / 3, -2 / 3, -1 / 3, 2 / 3, 2 / 3, -2 / 3, 1 / 3}
         Dim leido() As Double = Lee("tensor.rrr").Select(Function(l) Double.Parse(l, CultureInfo.CurrentCulture)).ToArray()
         Assert.Equal(esperado.Length, leido.Length)
         For i As Integer = 0 To esperado.Length - 1
@@ -77,6 +91,49 @@ Public Class CadToolsTests
     End Sub
 
     <Fact>
+    Public Sub Forjado_tras_un_voladizo_cargado()
+        ' Span 1 is a cantilever of 2 under 30, span 2 a span of 5 under 5 that it lifts.
+        Dim r() As Double = Forjado({2, 5}, {20, 3}, {10, 2}, "V", "A")
+        ' The cantilever's shear at its support is over the concrete's share, so it gets a shear
+        ' extension there.
+        Assert.Equal(80, r(30))
+        ' The mirrored beam: span 1 is lifted at its pinned end, so its shear keeps one sign, grows
+        ' by its load times 1.6, and is over the concrete's share along the whole span.
+        r = Forjado({2, 5}, {3, 20}, {2, 10}, "A", "V")
+        Assert.InRange(r(33), 0, 1000)
+        Assert.Equal(16, r(34) - r(33), 2)
+        Assert.Equal({180.0, 180.0}, {r(29), r(30)})
+    End Sub
+
+    <Fact>
+    Public Sub Forjado_lleva_las_barras_de_lado_a_lado_de_un_vano_que_flecta_negativo_entero()
+        ' The short middle span hogs along its whole length, so the second bar over each of its
+        ' supports runs all of it.
+        Dim r() As Double = Forjado({5, 1.5, 5}, {4, 1, 4}, {2, 1, 2}, "A", "A")
+        Assert.Equal({150.0, 150.0}, {r(14), r(22)})
+    End Sub
+
+    <Fact>
+    Public Sub Forjado_marca_el_apoyo_que_ningun_grupo_de_barras_cubre()
+        Assert.Equal(-3, Forjado({10, 10}, {8, 8}, {4, 4}, "A", "A")(9))
+    End Sub
+
+    <Theory>
+    <InlineData("A", "E")>
+    <InlineData("A", "V")>
+    Public Sub Forjado_de_un_vano_arma_igual_visto_desde_cada_extremo(ByVal inicio As String, ByVal fin As String)
+        Dim a() As Double = Forjado({5}, {3}, {2}, inicio, fin)
+        Dim b() As Double = Forjado({5}, {3}, {2}, fin, inicio)
+        ' Each bar of support k has a diameter, then its lengths to the left and to the right.
+        For apoyo As Integer = 0 To 1
+            For barra As Integer = 0 To 2
+                Dim k As Integer = 9 * apoyo + 3 * barra, m As Integer = 9 * (1 - apoyo) + 3 * barra
+                Assert.Equal({a(k), a(k + 1), a(k + 2)}, {b(m), b(m + 2), b(m + 1)})
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Detallado_malla_una_zona_con_un_hueco()
         Escribe("mallat.ddd", New Object() {"ZONA", "FICHERO DE DATOS PARA MALLADO"}.Concat(Enumerable.Repeat(CObj(0), 12)).Concat(
             {0, 1, 0, 0, 0.5, 0.5, 0.3, 0.3, 0.5, "LOSA", 0.25, 0, 5}).Concat(Contorno({0, 0, 0}, {4, 0, 0}, {4, 4, 0}, {0, 4, 0})).Concat(
@@ -87,6 +144,15 @@ Public Class CadToolsTests
         Dim areas = AreaPorCapa(r, 1)
         Assert.Equal({"LOSA 0.25"}, areas.Keys)
         Assert.Equal(16 - 1, areas("LOSA 0.25"), 6)
+    End Sub
+
+    <Fact>
+    Public Sub Detallado_reparte_una_viga_sin_separacion_propia()
+        Escribe("mallat.ddd", New Object() {"ZONA", "FICHERO DE DATOS PARA MALLADO"}.Concat(Enumerable.Repeat(CObj(0), 12)).Concat(
+            {0, 0, 0, 1, 0.5, 0.5, 0.3, 0.3, 0.5, "LOSA", 0.25, 0, 5}).Concat(Contorno({0, 0, 0}, {4, 0, 0}, {4, 4, 0}, {0, 4, 0})).Concat(
+            {"---", "---", "---", "---", 1, 0, 2, 1, 1, 0, 3, 1, 0}).ToArray())
+        Assert.Equal(0, Lanza("Detallado"))
+        Assert.Equal(16, AreaPorCapa(Lee("mallat.rrr"), 1).Values.Sum(), 6)
     End Sub
 
     <Fact>
@@ -128,6 +194,17 @@ Public Class CadToolsTests
         Assert.Equal(0, Lanza("Balastos"))
         Assert.Equal({"# SECCION DE CARAS", "3    0", "4   1   2   3   4", "4   2   5   6   3", "3   5   7   6", "# SECCION DE HUECOS"},
                      Lee("mallath.smesh").Skip(10).Take(6))
+    End Sub
+
+    <Fact>
+    Public Sub Balastos_descarta_las_caras_degeneradas()
+        ' A warped square, then a square whose corners merge in pairs, then one that repeats a
+        ' corner across its diagonal. Only the warped square stays, split into two triangles.
+        Escribe("calcd.ddd", "MUELLES", 2, "a:0:0:0 b:1:0:0 c:1:1:1 d:0:1:0", "e:0:0:0 f:0:0:0 g:1:0:0 h:1:0:0",
+                "i:0:0:0 j:1:0:0 k:0:0:0 l:1:1:1", ":::")
+        Assert.Equal(0, Lanza("Balastos"))
+        Assert.Equal({"# SECCION DE CARAS", "2    0", "3   1   2   3", "3   4   1   3", "# SECCION DE HUECOS"},
+                     Lee("mallath.smesh").Skip(7).Take(5))
     End Sub
 
     <Theory>

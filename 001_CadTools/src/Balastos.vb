@@ -37,6 +37,7 @@ Public Module Balastos
         FileClose()
         Array.Clear(nodos, 0, nodos.Length)
         Array.Clear(caras, 0, caras.Length)
+        mm.Close()
     End Sub
 
 
@@ -111,9 +112,9 @@ Public Module Balastos
                 encontrado = True
             End If
             If caras(n_faces, 0) = caras(n_faces, 3) Then caras(n_faces, 3) = 0
-            ' A face that still repeats a node is dropped; lowering the count lets the next line
-            ' overwrite this row.
-            If caras(n_faces, 0) = caras(n_faces, 1) Or caras(n_faces, 1) = caras(n_faces, 2) Or caras(n_faces, 0) = caras(n_faces, 2) Or caras(n_faces, 1) = caras(n_faces, 3) Then
+            ' A face that still repeats a node, or is left with fewer than three, is dropped;
+            ' lowering the count lets the next line overwrite this row.
+            If caras(n_faces, 0) = caras(n_faces, 1) Or caras(n_faces, 1) = caras(n_faces, 2) Or caras(n_faces, 0) = caras(n_faces, 2) Or caras(n_faces, 1) = caras(n_faces, 3) Or caras(n_faces, 2) = 0 Then
                 n_faces = n_faces - 1
             End If
 
@@ -205,6 +206,7 @@ Public Module Balastos
                     caras(nfaces, 0) = n4
                     caras(nfaces, 1) = n1
                     caras(nfaces, 2) = n3
+                    caras(nfaces, 3) = 0
                 End If
             End If
         Next

@@ -93,6 +93,7 @@ Public Module Mallados
         ' be active at a time.
         tpoints = 1
         ent_min = 0.05
+        lecturaOK = False
 
         Select Case proceso
             Case "Detallado"
@@ -349,10 +350,10 @@ Public Module Mallados
             If n_vuit > 0 Then cambia_v_vuit()
             If n_abac > 0 Then cambia_v_abac()
             If n_vig > 0 Then cambia_v_vig()
-            FileClose(chi)
             lecturaOK = True
 
         End If
+        FileClose(chi)
     End Sub
     '*******************************************************************
     '*******************************************************************
@@ -487,10 +488,10 @@ Public Module Mallados
                 Next
             End If
 
-            FileClose(chi)
             lecturaOK = True
 
         End If
+        FileClose(chi)
     End Sub
     '*******************************************************************
     '*******************************************************************
@@ -1374,7 +1375,7 @@ Public Module Mallados
         ' outline, interior nodes, holes and beams, with each edge cut into equal pieces. The
         ' final count goes to vertices(0, 1). Spacings are in file units while coordinates are
         ' scaled by 100, hence the 0.01 on each length. Non-positive spacings fall back to 0.5,
-        ' 0.3, 0.3 and 0.5 for this call only, since the arguments are ByVal.
+        ' 0.3, 0.3 and 0.5 for this call only, since the arguments are ByVal, and a beam's to d_c.
         Dim difa(3) As Double
         Dim v_fil, v_col, j, j_old, h, i_c, mogo As Integer
         Dim deco, bc, cc, dxf, dyf, dzf, uf, vf, wf, larg, aB As Double
@@ -1640,6 +1641,7 @@ Public Module Mallados
 
                 h = n_n
                 aB = v_vig(s, 0, 0)
+                If aB <= 0 Then aB = d_c
                 v_col = CInt(v_vig(s, 0, 1))
 
                 xa = v_vig(s, 1, 1)

@@ -85,19 +85,20 @@ Module TensPpales
         ' de que esté en el origen, en el semieje con
         ' primera componente positiva.
         For i = 3 To 1 Step -1
-            ' Flipping a whole vector keeps it a unit eigenvector of the same stress. The pass for
-            ' i = 1 runs last, so on exit the first component of each vector is never negative.
-            If U1(i) < 0 Then
+            ' Flipping a whole vector keeps it a unit eigenvector of the same stress. A nonzero
+            ' third component decides the sign; only when it is 0 do the passes for i = 2 and 1
+            ' act, so the first component is then never negative.
+            If U1(i) < 0 And (i = 3 Or U1(3) = 0) Then
                 U1(3) = -(U1(3))
                 U1(2) = -(U1(2))
                 U1(1) = -(U1(1))
             End If
-            If U2(i) < 0 Then
+            If U2(i) < 0 And (i = 3 Or U2(3) = 0) Then
                 U2(3) = -(U2(3))
                 U2(2) = -(U2(2))
                 U2(1) = -(U2(1))
             End If
-            If U3(i) < 0 Then
+            If U3(i) < 0 And (i = 3 Or U3(3) = 0) Then
                 U3(3) = -(U3(3))
                 U3(2) = -(U3(2))
                 U3(1) = -(U3(1))
@@ -121,6 +122,7 @@ Module TensPpales
     Private Sub leer_datos(ByVal camino As String, ByVal fichero As String)
         Dim numfichero As Integer
         Dim dato As String
+        lecturaOK = False
         numfichero = FreeFile()
         ' camino has no trailing separator; fichero supplies the leading backslash. A missing file
         ' makes FileOpen throw.
@@ -128,14 +130,13 @@ Module TensPpales
         Input(numfichero, dato)
         If dato = "FICHERO DE DATOS MATRIZ TENSIONES" Then
             ' Expected order after the header is Snx, Sny, Snz, txy, txz, tyz. Val reads a leading
-            ' number with a dot as decimal separator and returns 0 for empty text. CSng keeps
-            ' about seven significant digits.
-            Input(numfichero, dato) : Snx = CSng(Val(dato))
-            Input(numfichero, dato) : Sny = CSng(Val(dato))
-            Input(numfichero, dato) : Snz = CSng(Val(dato))
-            Input(numfichero, dato) : txy = CSng(Val(dato))
-            Input(numfichero, dato) : txz = CSng(Val(dato))
-            Input(numfichero, dato) : tyz = CSng(Val(dato))
+            ' number with a dot as decimal separator and returns 0 for empty text.
+            Input(numfichero, dato) : Snx = Val(dato)
+            Input(numfichero, dato) : Sny = Val(dato)
+            Input(numfichero, dato) : Snz = Val(dato)
+            Input(numfichero, dato) : txy = Val(dato)
+            Input(numfichero, dato) : txz = Val(dato)
+            Input(numfichero, dato) : tyz = Val(dato)
             lecturaOK = True
         End If
         FileClose(numfichero)
@@ -173,10 +174,12 @@ Module TensPpales
             ' 57.29577951 converting to degrees. Example: x = 0.5 gives -30 + 90 = 60.
             Arccos = 57.29577951 * (Math.Atan(-x / Math.Sqrt(-x * x + 1)) + 2 * Math.Atan(1))
         Else
-            ' Any x with |x| >= 1 other than exactly 1, including -1, shows the message and
-            ' returns 0.
+            ' Exactly 1 gives 0 and exactly -1 gives 180; any other x with |x| > 1 shows the message
+            ' and returns 0.
             If x = 1 Then
                 Arccos = 0
+            ElseIf x = -1 Then
+                Arccos = 180
             Else ' en principio, nunca debería llegar aquí, dada la sencillez del programa
                 MsgBox("Caso imposible. Se está tratando de encontrar el arco cuyo coseno vale " & x & " que es mayor que la unidad. Se asimilará " & x & "  a  1.00000")
                 Arccos = 0

@@ -875,6 +875,8 @@ Module Modulcalc
                 Call dmom(va, fes1, allucen, mcen, momcal, alpos, alneg)
                 If alneg > 0 Then
                     allum21 = allucen - alneg
+                Else
+                    allum21 = allucen
                 End If
 
                 If va < numva Then
@@ -883,6 +885,8 @@ Module Modulcalc
                     Call dmom(CShort(va + 1), fes1, allumax, mcen, momcal, alpos, alneg)
                     If alpos > 0 Then
                         allum22 = alpos
+                    Else
+                        allum22 = allumax
                     End If
                 Else
                     allumax = 0
@@ -916,7 +920,7 @@ Module Modulcalc
                     If depot < 0.15 * allucen Then depot = CSng(0.15 * allucen)
                     armat(va, 6) = ajust(depot)
                     depot = allum22 + salto
-                    If depot < 0.15 * allucen Then depot = CSng(0.15 * allucen)
+                    If depot < 0.15 * allumax Then depot = CSng(0.15 * allumax)
                     armat(va, 9) = ajust(depot)
                 Else
                     faci = depc
@@ -1054,11 +1058,12 @@ Module Modulcalc
             End Select
         End If
 
-        ' A code-0 end never keeps a first diameter in its support row.
+        ' A code-0 end never keeps a first diameter in its support row. A single span keeps its
+        ' far-end code in vanos(1,8).
         If vanos(1, 0) = 0 Then
             armat(0, 1) = 0
         End If
-        If vanos(numva, 0) = 0 Then
+        If If(numva > 1, vanos(numva, 0), vanos(1, 8)) = 0 Then
             armat(numva, 1) = 0
         End If
 
@@ -1066,8 +1071,8 @@ Module Modulcalc
     ''' <summary>
     ''' Takes the first row of gr whose area exceeds as1. It returns that row's diameters, each
     ''' raised to datg(10) when nonzero and smaller. Rows 7 and 8 hold 0, so they never match.
-    ''' Example: as1 = 1.5 gives row 4 (1.57) → 10, 10, 0. An area of 9.42 or more matches no row,
-    ''' and the loop indexes past the end of gr, raising IndexOutOfRangeException.
+    ''' Example: as1 = 1.5 gives row 4 (1.57) → 10, 10, 0. An area of 9.42 or more matches no row
+    ''' and gets −3, 0, 0, the mark of a section over the limit.
     ''' </summary>
     Public Sub busfi(ByRef as1 As Single, ByRef gr(,) As Single, _
                  ByRef f1 As Short, ByRef f2 As Short, ByRef f3 As Short)
@@ -1082,6 +1087,11 @@ Module Modulcalc
                 f1 = CShort(gr(i, 1))
                 f2 = CShort(gr(i, 2))
                 f3 = CShort(gr(i, 3))
+            ElseIf i = UBound(gr, 1) Then
+                incre = 1
+                f1 = -3
+                f2 = 0
+                f3 = 0
             End If
             ' This reads the module-level datg, which is the same array IniciarCalculoForjado
             ' passes to the other steps.
@@ -1945,7 +1955,9 @@ Module Modulcalc
                 If armat(0, 9) < lmin Then armat(0, 9) = ajust(lmin)
             End If
         End If
-        If vanos(es, 0) = 1 Or vanos(es, 0) = 3 Then
+        ' A single span keeps its far-end code in vanos(1,8).
+        Dim fin As Single = If(es > 1, vanos(es, 0), vanos(1, 8))
+        If fin = 1 Or fin = 3 Then
             apoyo = vanos(es, 6) / 200
             cen = vanos(es, 1)
             lmin = CSng(apoyo + 0.17 * cen)
@@ -2256,7 +2268,7 @@ Module Modulcalc
                     End If
 
                     ' For a code-0 span, the left shear is the whole load of the span, including
-                    ' the point load.
+                    ' the point load, when its left end carries a moment, and 0 at a free left end.
                     tallcal(i1, 0) = -Int(Math.Abs(asw) * aas)
                 Case Else
                     mfvi = -momcal(i1, 4, 0)
@@ -2267,7 +2279,7 @@ Module Modulcalc
                     mic = rab
                     ' The left-end shear of a supported span is its reaction with the end moments
                     ' taken in; the right-end value comes from integrating.
-                    tallcal(i1, 0) = -Int(Math.Abs(asw * aas))
+                    tallcal(i1, 0) = -Int(asw * aas)
             End Select
             ' cortantes a lo largo del vano, con la carga puntual
             up = luz / 36
@@ -2284,7 +2296,7 @@ Module Modulcalc
             Next
             ' Average slope from left shear to right shear, point load included. The search below
             ' uses it as a straight line.
-            delta = (Math.Abs(tallcal(i1, 0)) + tallcal(i1, 36)) / luz
+            delta = (tallcal(i1, 36) - tallcal(i1, 0)) / luz
             Select Case vanos(i1, 0)
                 Case 0
                     ' A code-0 span has a support on one side only: span 1 is checked at its right
@@ -2292,7 +2304,7 @@ Module Modulcalc
                     If i1 = 1 Then
                         ansobre = 0
                         mic = luz - ac2
-                        asw = Math.Abs(tallcal(i1, 36))
+                        asw = -tallcal(i1, 0)
                         Do
                             cortheo = (asw - delta * mic) * de
                             If Math.Abs(cortheo) <= vsw Then
@@ -2311,7 +2323,7 @@ Module Modulcalc
                     Else
                         ansobre = 0
                         mic = rab
-                        asw = Math.Abs(tallcal(i1, 0))
+                        asw = -tallcal(i1, 0)
                         Do
                             cortheo = (asw - delta * mic) * de
                             If Math.Abs(cortheo) <= vsw Then
@@ -2327,9 +2339,11 @@ Module Modulcalc
                         End If
                     End If
                 Case Else
+                    ' Each search stops at the far face when the shear stays over vsw along the
+                    ' whole span.
                     ansobre = 0
                     mic = rab
-                    asw = Math.Abs(tallcal(i1, 0))
+                    asw = -tallcal(i1, 0)
                     Do
                         cortheo = (asw - delta * mic) * de
                         If Math.Abs(cortheo) <= vsw Then
@@ -2337,7 +2351,7 @@ Module Modulcalc
                         Else
                             mic = CSng(mic + 0.2)
                         End If
-                    Loop Until ansobre = 1
+                    Loop Until ansobre = 1 Or mic > luz - ac2
                     sob = mic - rab
                     armat(i1, 10) = ajust(sob) * 100
                     If armat(i1, 10) < 0.05 Then
@@ -2345,7 +2359,7 @@ Module Modulcalc
                     End If
                     ansobre = 0
                     mic = luz - ac2
-                    asw = Math.Abs(tallcal(i1, 0))
+                    asw = -tallcal(i1, 0)
                     Do
                         cortheo = (asw - delta * mic) * de
                         If Math.Abs(cortheo) <= vsw Then
@@ -2353,7 +2367,7 @@ Module Modulcalc
                         Else
                             mic = CSng(mic - 0.2)
                         End If
-                    Loop Until ansobre = 1
+                    Loop Until ansobre = 1 Or mic < rab
                     sob = luz - ac2 - mic
                     armat(i1, 11) = ajust(sob) * 100
                     If armat(i1, 11) < 0.05 Then
@@ -2762,8 +2776,8 @@ Module Modulcalc
             Next
         End If
 
-        ' extremo final
-        If vanos(nva, 0) = 1 Then
+        ' extremo final (a single span keeps its far-end code in vanos(1,8))
+        If If(nva > 1, vanos(nva, 0), vanos(1, 8)) = 1 Then
             ' The same rule at a pinned far end, with the parabola running from the existing
             ' left-end moment to −0.26 of the span maximum.
             mpil = -10000.0!

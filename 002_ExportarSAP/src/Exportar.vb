@@ -14,9 +14,9 @@ Public Module Exportar
         Dim file As New FileManager
         Dim s2000 As New Architrave.Datos.AVE_Export_2_SAP
 
-        ' An empty path opens the dialog. Any other path is converted directly, outside the Try,
-        ' so its errors reach the caller.
-        If fichero Is "" Then
+        ' An empty or null path opens the dialog. Any other path is converted directly, outside the
+        ' Try, so its errors reach the caller.
+        If fichero = "" Then
             file.DialogoAbrirArchivo.Title = "Importar archivo"
             file.DialogoAbrirArchivo.Filter = "Estructura (*.avex)|*.avex"
             file.DialogoAbrirArchivo.FileName = String.Empty
