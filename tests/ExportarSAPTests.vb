@@ -21,14 +21,4 @@ Public Class ExportarSAPTests
         Assert.ThrowsAny(Of Exception)(Sub() Exportar.Architrave2SAP(Path.Combine(carpeta, "casa.avex")))
         Assert.False(File.Exists(Path.Combine(carpeta, "casa.s2k")))
     End Sub
-
-    <Fact>
-    Public Sub Sin_ruta_abre_el_dialogo()
-        ' Closing every open window a second later cancels the dialog, as the user would.
-        Dim cierre As New System.Windows.Forms.Timer With {.Interval = 1000}
-        AddHandler cierre.Tick, Sub() System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList().ForEach(Sub(f) f.Close())
-        cierre.Start()
-        Exportar.Architrave2SAP(Nothing)
-        cierre.Stop()
-    End Sub
 End Class

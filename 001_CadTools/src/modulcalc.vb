@@ -51,9 +51,10 @@ Module Modulcalc
     ''' <summary>
     ''' Row 0 of armat covers the first support; row va covers the support at the right end of span
     ''' va. Column 0 is the steel area and columns 1 to 3 the bar diameters; −3 in column 1 marks a
-    ''' section over the reduced-moment limit. Columns 4 to 6 are bar lengths reaching into the span
-    ''' on the left, columns 7 to 9 lengths into the span on the right. Columns 10 and 11 are the
-    ''' shear extension lengths at the left and right end of span va.
+    ''' section over the reduced-moment limit, or an area that no bar group holds. Columns 4 to 6
+    ''' are bar lengths reaching into the span on the left, columns 7 to 9 lengths into the span on
+    ''' the right. Columns 10 and 11 are the shear extension lengths at the left and right end of
+    ''' span va.
     ''' </summary>
     Private armat(,) As Single
 
