@@ -75,9 +75,7 @@ Public Class CadToolsTests
     <Fact>
     Public Sub Forjado_escribe_AveForj_de_una_viga_de_dos_vanos()
         ' Spans of 4 and 5 with dead load 3 and live load 2, both ends pinned.
-        Escribe("AveForj.ddd", "VIGA", 2, 11, 30, 70, 5, 250, 5100, 1.6, "SIMETRICA", 4, 5, 30, 30, 30, 3, 3, 2, 2, 0, 0, 0, 0, "A", "A", 8)
-        Assert.Equal(0, Lanza("Forjado"))
-        Dim r() As Double = Lee("AveForj.rrr").Select(Function(l) Double.Parse(l, CultureInfo.CurrentCulture)).ToArray()
+        Dim r() As Double = Forjado({4, 5}, {3, 3}, {2, 2}, "A", "A")
         ' 9 lines for each of the 3 supports, then 2 span moments, 4 shear lengths and 4 end shears.
         Assert.Equal(37, r.Length)
         ' Span 1's moment is at least the isostatic (1.35 * 3 + 1.5 * 2) * 4^2 / 16 = 7.05.
