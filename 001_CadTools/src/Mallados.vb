@@ -1375,7 +1375,8 @@ Public Module Mallados
         ' outline, interior nodes, holes and beams, with each edge cut into equal pieces. The
         ' final count goes to vertices(0, 1). Spacings are in file units while coordinates are
         ' scaled by 100, hence the 0.01 on each length. Non-positive spacings fall back to 0.5,
-        ' 0.3, 0.3 and 0.5 for this call only, since the arguments are ByVal; a beam's falls back to d_c.
+        ' 0.3, 0.3 and 0.5 for this call only, since the arguments are ByVal; a beam's falls back
+        ' to d_c.
         Dim difa(3) As Double
         Dim v_fil, v_col, j, j_old, h, i_c, mogo As Integer
         Dim deco, bc, cc, dxf, dyf, dzf, uf, vf, wf, larg, aB As Double
