@@ -1324,7 +1324,7 @@ Public Module Mallados
         omple_nod(0, d_c, d_a, d_r, d_h)
         tpoints = 1
 
-        ReDim Triangle(300000)
+        ReDim Triangle(MaxTriangles)
 
         'Recupera todos los vertices generados en pre_nodos
         nve = CInt(vertices(0, 1))
@@ -1743,14 +1743,14 @@ Public Module Mallados
         ' three free slots after nvert for the enclosing triangle. The result is left in
         ' Triangle(1..k) and k is returned.
         Const maxsize As Integer = 900000
-        Dim inlist(300000) As Boolean 'était Integer dans le C original
+        Dim inlist(MaxTriangles) As Boolean 'était Integer dans le C original
         Dim i, j, k, kj, trivert As Long
         Dim xmin, xmax, ymin, ymax, xc, yc As Single
         Dim dmax, ABx, ABy As Double
         Dim xcirc, ycirc, drsqr As Double
         Dim edges(2, maxsize) As Long 'était Integer dans le C original
         Dim inside As Boolean
-        ReDim Triangle(300000)
+        ReDim Triangle(MaxTriangles)
 
         'Determine the size of the enclosing structure
         xmin = Vertex(1).X
@@ -2462,7 +2462,7 @@ Public Module Mallados
         omple_nod(v_c, d_c, d_a, d_r, d_h)
 
         Erase tria
-        ReDim Triangle(300000)
+        ReDim Triangle(MaxTriangles)
         n_e = CInt(vertices(0, 1))
         For i = 1 To n_e - 1
             Vertex(i).X = vertices(i, 1)
