@@ -2198,8 +2198,8 @@ Public Module Mallados
         ' Rows of nodes run across between the two sides that meet at the apex, starting 0.7 of a
         ' step from it and stopping short of the opposite side, so no new node sits on an edge.
         ' New nodes get 1 in column 0 to mark them as movable.
-        Dim t, v, x, y, dx, dy, z, dz, dax, day, difa(3), difb(3), difc(3), vecp(3), vecs(3), largo As Double
-        Dim vecf(3), ddx, dxf, dyf, dzf, uf, vf, daz, uu, vv, ww As Double
+        Dim t, v, xs, ys, zs, xf, yf, zf, dax, day, difa(3), difb(3), difc(3), vecp(3), vecs(3), largo As Double
+        Dim vecf(3), dxs, dys, dzs, dxf, dyf, dzf, daz, uu, vv, ww As Double
         Dim interes, separ, cap, columna, bc, s As Integer
 
         difa(1) = x2 - x1
@@ -2261,26 +2261,26 @@ Public Module Mallados
 
             ' Each side is divided by separ - 0.8. With separ 20, row s sits at (s - 0.3) / 19.2
             ' of the way along, from about 3.6 to 97.4 percent.
-            ddx = (vecs(1) - vecp(1)) / (separ - 0.8)
-            dxf = (vecs(2) - vecp(2)) / (separ - 0.8)
-            dyf = (vecs(3) - vecp(3)) / (separ - 0.8)
-            dzf = (vecf(1) - vecp(1)) / (separ - 0.8)
-            uf = (vecf(2) - vecp(2)) / (separ - 0.8)
-            vf = (vecf(3) - vecp(3)) / (separ - 0.8)
+            dxs = (vecs(1) - vecp(1)) / (separ - 0.8)
+            dys = (vecs(2) - vecp(2)) / (separ - 0.8)
+            dzs = (vecs(3) - vecp(3)) / (separ - 0.8)
+            dxf = (vecf(1) - vecp(1)) / (separ - 0.8)
+            dyf = (vecf(2) - vecp(2)) / (separ - 0.8)
+            dzf = (vecf(3) - vecp(3)) / (separ - 0.8)
 
-            x = vecp(1) + 0.7 * ddx
-            y = vecp(2) + 0.7 * dxf
-            dx = vecp(3) + 0.7 * dyf
+            xs = vecp(1) + 0.7 * dxs
+            ys = vecp(2) + 0.7 * dys
+            zs = vecp(3) + 0.7 * dzs
 
-            z = vecp(1) + 0.7 * dzf
-            dy = vecp(2) + 0.7 * uf
-            dz = vecp(3) + 0.7 * vf
+            xf = vecp(1) + 0.7 * dxf
+            yf = vecp(2) + 0.7 * dyf
+            zf = vecp(3) + 0.7 * dzf
 
             For s = 1 To separ - 1
 
-                difa(1) = z - x
-                difa(2) = dy - y
-                difa(3) = dz - dx
+                difa(1) = xf - xs
+                difa(2) = yf - ys
+                difa(3) = zf - zs
                 largo = modul(difa) 'Calcula el modulo
 
                 ' Along a row, columna = CInt(1 + length / t_m) points are placed at the centres
@@ -2288,12 +2288,12 @@ Public Module Mallados
                 ' single midpoint.
                 columna = CInt((1 + largo * 0.01 / t_m))
                 If columna > 2 Then
-                    dax = (z - x) / columna
-                    day = (dy - y) / columna
-                    daz = (dz - dx) / columna
-                    uu = x + 0.5 * dax
-                    vv = y + 0.5 * day
-                    ww = dx + 0.5 * daz
+                    dax = (xf - xs) / columna
+                    day = (yf - ys) / columna
+                    daz = (zf - zs) / columna
+                    uu = xs + 0.5 * dax
+                    vv = ys + 0.5 * day
+                    ww = zs + 0.5 * daz
 
                     For bc = 1 To columna
                         ' Duplicates are checked only against the nodes present before this
@@ -2311,9 +2311,9 @@ Public Module Mallados
 
                     Next
                 Else
-                    uu = 0.5 * (x + z)
-                    vv = 0.5 * (y + dy)
-                    ww = 0.5 * (dx + dz)
+                    uu = 0.5 * (xs + xf)
+                    vv = 0.5 * (ys + yf)
+                    ww = 0.5 * (zs + zf)
                     If doble_nod(cap, vertices, uu, vv, ww) = False Then
                         n_n = n_n + 1
                         vertices(n_n, 1) = uu
@@ -2322,12 +2322,12 @@ Public Module Mallados
                         vertices(n_n, 0) = 1.0
                     End If
                 End If
-                x = x + ddx
-                y = y + dxf
-                dx = dx + dyf
-                z = z + dzf
-                dy = dy + uf
-                dz = dz + vf
+                xs = xs + dxs
+                ys = ys + dys
+                zs = zs + dzs
+                xf = xf + dxf
+                yf = yf + dyf
+                zf = zf + dzf
 
             Next
             vertices(0, 1) = n_n
