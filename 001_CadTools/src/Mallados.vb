@@ -2368,7 +2368,7 @@ Public Module Mallados
         Dim i_n As Double, larg As Double, burda_bool As Boolean
         Dim vent() As Vector3D, tria() As Integer
         Dim i, j, n_e, i_ab, i_v, i_fi, i_c, mm, v_c As Integer
-        Dim tercio, yc, d_e As Double
+        Dim xc, yc, d_e As Double
         Dim x1, y1, z1, x2, y2, z2, x3, y3, z3 As Double
         ReDim tria(ntr)
 
@@ -2386,9 +2386,9 @@ Public Module Mallados
         i_n = d_a
         larg = d_r 'grueso
         For i = 1 To ntr
-            tercio = 0.3333333333333 * (Vertex(Triangle(i).vv0).X + Vertex(Triangle(i).vv1).X + Vertex(Triangle(i).vv2).X)
+            xc = 0.3333333333333 * (Vertex(Triangle(i).vv0).X + Vertex(Triangle(i).vv1).X + Vertex(Triangle(i).vv2).X)
             yc = 0.3333333333333 * (Vertex(Triangle(i).vv0).Y + Vertex(Triangle(i).vv1).Y + Vertex(Triangle(i).vv2).Y)
-            If dins_fora(tercio, yc, vent, n_e - 1, 1.0, burda_bool) = True Then
+            If dins_fora(xc, yc, vent, n_e - 1, 1.0, burda_bool) = True Then
                 tria(i) = 1
                 tria(0) = tria(0) + 1
             End If
@@ -2416,10 +2416,10 @@ Public Module Mallados
                 'Busca los triangulos que caen fuera de el contorno
                 For i = 1 To ntr
 
-                    tercio = 0.3333333333333 * (Vertex(Triangle(i).vv0).X + Vertex(Triangle(i).vv1).X + Vertex(Triangle(i).vv2).X)
+                    xc = 0.3333333333333 * (Vertex(Triangle(i).vv0).X + Vertex(Triangle(i).vv1).X + Vertex(Triangle(i).vv2).X)
                     yc = 0.3333333333333 * (Vertex(Triangle(i).vv0).Y + Vertex(Triangle(i).vv1).Y + Vertex(Triangle(i).vv2).Y)
 
-                    If dins_fora(tercio, yc, vent, n_e, 1.0, burda_bool) = True Then
+                    If dins_fora(xc, yc, vent, n_e, 1.0, burda_bool) = True Then
                         tria(i) = 2
                         tria(0) = tria(0) + 1
                     End If
@@ -2471,10 +2471,10 @@ Public Module Mallados
         Next
 
         tpoints = n_e
-        tercio = vertices(n_e, 1)
+        xc = vertices(n_e, 1)
         yc = vertices(n_e, 2)
         d_e = vertices(n_e, 3)
-        lanza_nodo(tercio, yc, d_e)
+        lanza_nodo(xc, yc, d_e)
 
         vent = Nothing
 
@@ -2779,7 +2779,7 @@ Public Module Mallados
         ' p_l(n) for n = 1..nv with no wrap, so a closed outline repeats p_l(0) as p_l(nv). The
         ' tolerance is 0.001 * fesc: fesc 10 gives 0.01 and fesc 1 gives 0.001. Z is ignored.
         Dim i, j, det As Integer
-        Dim tercero, cuarto, quinto, sexto As Vector3D
+        Dim punto, fin_rayo, ini_lado, fin_lado As Vector3D
         Dim interseccionv As D_intersectan
         Dim n_c As Integer
         Dim dins_out As Boolean = False
@@ -2800,39 +2800,39 @@ Public Module Mallados
 
         If dins_out = False Then
 
-            tercero.X = x
-            tercero.Y = y
+            punto.X = x
+            punto.Y = y
 
             ' The ray is a segment from the point to 50000 units above it, so only crossings
             ' within that length are counted.
-            cuarto.X = x
-            cuarto.Y = tercero.Y + 50000
+            fin_rayo.X = x
+            fin_rayo.Y = punto.Y + 50000
             Do
 
                 cont_vertices = 0
                 n_contornos = 0
                 For n_c = 1 To nv
                     'Threats the edges as a couple of points p_l(nc-1) and p_l(nc)
-                    quinto.X = p_l(n_c - 1).X
-                    quinto.Y = p_l(n_c - 1).Y
-                    sexto.X = p_l(n_c).X
-                    sexto.Y = p_l(n_c).Y
-                    interseccionv = Intersectan(tercero, cuarto, quinto, sexto)
+                    ini_lado.X = p_l(n_c - 1).X
+                    ini_lado.Y = p_l(n_c - 1).Y
+                    fin_lado.X = p_l(n_c).X
+                    fin_lado.Y = p_l(n_c).Y
+                    interseccionv = Intersectan(punto, fin_rayo, ini_lado, fin_lado)
                     If interseccionv.inters_bool = True Then
                         ' When the ray passes through an outline vertex, that crossing could be
                         ' counted twice or not at all. The pass is dropped and retried with the
                         ' far end moved 50 more units in X, tilting the ray, until no vertex is
                         ' hit.
-                        If Math.Abs(interseccionv.X - quinto.X) < 0.001 * fesc And Math.Abs(interseccionv.Y - quinto.Y) < 0.001 * fesc Then
+                        If Math.Abs(interseccionv.X - ini_lado.X) < 0.001 * fesc And Math.Abs(interseccionv.Y - ini_lado.Y) < 0.001 * fesc Then
                             cont_vertices = 1 : Exit For
-                        ElseIf Math.Abs(interseccionv.X - sexto.X) < 0.001 * fesc And Math.Abs(interseccionv.Y - sexto.Y) < 0.001 * fesc Then
+                        ElseIf Math.Abs(interseccionv.X - fin_lado.X) < 0.001 * fesc And Math.Abs(interseccionv.Y - fin_lado.Y) < 0.001 * fesc Then
                             cont_vertices = 1 : Exit For
                         End If
                         n_contornos = n_contornos + 1
                     End If
                 Next
 
-                cuarto.X += 50
+                fin_rayo.X += 50
 
             Loop Until cont_vertices = 0
 
@@ -2892,7 +2892,7 @@ Public Module Mallados
     Private Function busca_plaxyz(ByVal pr As Integer) As Boolean
 
         'dir_rot is the global variable.
-        Dim baOb, no_colineal As Boolean, t_m As Single
+        Dim rot_ok, no_colineal As Boolean, t_m As Single
         ' Builds dir_rot, whose rows u, v and w are the local directions of the outline, with
         ' origin orig_rot(0). It then rewrites v_entorn as offsets from that origin multiplied by
         ' dir_rot. pr = 0 takes the frame from the outline; pr = 1 takes it from the three
@@ -2903,7 +2903,7 @@ Public Module Mallados
         Dim u(3), v(3), w(3), raiz() As Double
 
         ReDim raiz(3)
-        baOb = True
+        rot_ok = True
         n_entorn = CInt(v_entorn(0, 1))
 
         Select Case pr
@@ -2924,7 +2924,7 @@ Public Module Mallados
                     End If
                 Loop Until t_m > 0.0
 
-                If baOb = True Then
+                If rot_ok = True Then
                     If n_entorn > 3 Then
                         ' v is searched backwards from the vertex before the last. The first
                         ' direction whose cosine with u is under 0.95 is kept, meaning more than
@@ -2970,7 +2970,7 @@ Public Module Mallados
                             t_m = modul(v)
                             v(1) = v(1) / t_m : v(2) = v(2) / t_m : v(3) = v(3) / t_m
                         Else
-                            baOb = False
+                            rot_ok = False
                         End If
                     End If
                     ' The first outline vertex is the origin of the local frame. Every cambia_v_*
@@ -2998,11 +2998,11 @@ Public Module Mallados
                 Call prodvec(w, u, v)
                 t_m = modul(v)
                 v(1) = v(1) / t_m : v(2) = v(2) / t_m : v(3) = v(3) / t_m
-                baOb = True
+                rot_ok = True
         End Select
 
 
-        If baOb = True Then
+        If rot_ok = True Then
             dir_rot(1, 1) = u(1) : dir_rot(1, 2) = u(2) : dir_rot(1, 3) = u(3)
             dir_rot(2, 1) = v(1) : dir_rot(2, 2) = v(2) : dir_rot(2, 3) = v(3)
             dir_rot(3, 1) = w(1) : dir_rot(3, 2) = w(2) : dir_rot(3, 3) = w(3)
@@ -3025,7 +3025,7 @@ Public Module Mallados
         Array.Clear(w, 0, w.Length)
         Array.Clear(raiz, 0, raiz.Length)
 
-        Return baOb
+        Return rot_ok
 
     End Function
     '**************************************************************
