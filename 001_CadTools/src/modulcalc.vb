@@ -428,7 +428,7 @@ Module Modulcalc
 
         Dim as1, as2, mcalc As Single
         Dim fes1, fes2, fes3 As Short
-        Dim oldlength, mcen, momneg, ls As Single
+        Dim mcen, momneg, ls As Single
         Dim va, numva As Short
 
         Dim vmpos, vmneg, xc, xc0 As Single
@@ -475,8 +475,7 @@ Module Modulcalc
                 fes1 = 1
                 Call fesdim1(fes1, anchs, heig, rc, rh, fcd, fyd, ver, _
                              mcalc, as1, as2)
-                oldlength = as1
-                Select Case oldlength
+                Select Case as1
                     Case Is < 0.28!
                         armat(0, 0) = 0.28!
                         If 6.0! < datg(10) Then
@@ -621,7 +620,7 @@ Module Modulcalc
 
         Dim as1, as2, mcalc As Single
         Dim fes1, fes2, fes3 As Short
-        Dim oldlength, mcen, hor, esw, xc As Single
+        Dim mcen, hor, esw, xc As Single
         Dim va, numva As Short
         Dim fcd, fyd, anchs, heig, rc, rh, alfadif, depc As Single
 
@@ -662,8 +661,7 @@ Module Modulcalc
                 fes1 = 1
                 Call fesdim1(fes1, anchs, heig, rc, rh, fcd, fyd, ver, _
                              mcalc, as1, as2)
-                oldlength = as1
-                Select Case oldlength
+                Select Case as1
                     ' Areas below 0.28 are raised to 0.28 with two bars of at least 6, or datg(10)
                     ' when larger.
                     Case Is < 0.28!
@@ -1288,8 +1286,8 @@ Module Modulcalc
         ' a partir del momento conocido se calcula el area de acero
         ' a traccion requerida
         '
-        Dim d, mc, xlim1, nt, mt, dm1, vf1 As Single
-        Dim xmin, xmax, ec, vf, bb, dumm As Single
+        Dim d, mc, xlim1, nt, mt, dm1 As Single
+        Dim xmin, xmax, ec, bb, dumm As Single
         ' md is scaled by 100000 to match the units of mt from nczc.
         mc = md * 100000.0!
         d = h - r1
@@ -1309,11 +1307,10 @@ Module Modulcalc
         Call nczc(b, h, b0, h0, fcd, fyd, 0, 0, r1, r2, x, dumm, nt, mt)
 
         dm1 = mc - mt
-        vf1 = dm1
-        If vf1 = 0.0! Then
+        If dm1 = 0.0! Then
             us1 = bb
             us2 = 0.0!
-        ElseIf vf1 < 0.0! Then
+        ElseIf dm1 < 0.0! Then
             ' hay que buscar x con biseccion
             xmin = 0.0!
             ' If the section holds more than needed, bisection on x over 0 to d looks for the
@@ -1325,18 +1322,17 @@ Module Modulcalc
                 Call nczc(b, h, b0, h0, fcd, fyd, 0, 0, r1, r2, x, dumm, bb, mt)
 
                 ec = mt - mc
-                vf = ec
-                If vf < 0.0! Then
+                If ec < 0.0! Then
                     xmin = x
                     x = (xmin + xmax) / 2.0!
-                ElseIf vf > 0.0! Then
+                ElseIf ec > 0.0! Then
                     xmax = x
                     x = (xmin + xmax) / 2.0!
                 End If
             Loop Until Math.Abs(ec) < 30.0!
             us1 = bb
             us2 = 0.0!
-        ElseIf vf1 > 0.0! Then
+        ElseIf dm1 > 0.0! Then
             ' If more moment is needed, the rest is carried by compression steel at lever d − r2,
             ' and the tension force grows by the same amount.
             us2 = dm1 / (d - r2)
@@ -2575,10 +2571,10 @@ Module Modulcalc
     ''' </summary>
     Public Sub diagmom03(ByRef nva As Short, ByRef vanos(,) As Single, ByRef momcros(,,) As Single, _
                          ByRef momcal(,,) As Single)
-        Dim mcalc, lx, x, m10, m12, tother As Single
+        Dim mcalc, lx, x, m10, m12, pos_puntual As Single
         Dim m13, m11, t1, t2 As Single
         Dim i1, i2, pt As Short
-        Dim spagueti, tf1, tf2 As Single
+        Dim puntual, tf1, tf2 As Single
         ' ReDim zeroes momcal, so columns 4 and 5 start at 0 and the envelopes never cross zero on
         ' their own.
         ReDim momcal(nva, 5, 36)
@@ -2591,8 +2587,8 @@ Module Modulcalc
             lx = vanos(i1, 1)
             m10 = vanos(i1, 2)
             t1 = vanos(i1, 3)
-            spagueti = vanos(i1, 4)
-            tother = vanos(i1, 5)
+            puntual = vanos(i1, 4)
+            pos_puntual = vanos(i1, 5)
             '
             For i2 = 1 To 3
                 m12 = momcros(i1, i2, 1)
@@ -2601,7 +2597,7 @@ Module Modulcalc
                 Select Case i2 - 1
                     Case 0
                         tf1 = m10
-                        tf2 = spagueti
+                        tf2 = puntual
                     Case 1
                         If tini > 0 Then
                             tf1 = t1
@@ -2622,14 +2618,14 @@ Module Modulcalc
                 ' give the right end as +m13 for hogging, and this reaction makes the diagram
                 ' reach −m13 at x = L. Example: w 10, L 4, m12 −13.33, m13 13.33 give t2 = 20 and
                 ' +6.67 at midspan.
-                t2 = tf1 * lx / 2.0! - (m12 + m13) / lx + tf2 * (lx - tother) / lx
+                t2 = tf1 * lx / 2.0! - (m12 + m13) / lx + tf2 * (lx - pos_puntual) / lx
                 momcal(i1, i2, 0) = m12
                 For pt = 0 To 36
                     x = pt * lx / 36
                     mcalc = CSng(m12 + t2 * x - tf1 * (x ^ 2) / 2.0)
                     ' The point load adds its moment only past its position.
-                    If x > tother Then
-                        mcalc = mcalc - tf2 * (x - tother)
+                    If x > pos_puntual Then
+                        mcalc = mcalc - tf2 * (x - pos_puntual)
                     End If
                     momcal(i1, i2, pt) = mcalc
                 Next
