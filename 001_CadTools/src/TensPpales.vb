@@ -197,7 +197,7 @@ Module TensPpales
         Dim nCounter As Long
         Dim nLoop As Long
         Dim nRev As Long
-        Dim t As Object
+        Dim t As Double
         nRev = UBound(arr, 1)
         nFirst = LBound(arr, 1) + 1
         Do
@@ -221,8 +221,8 @@ Module TensPpales
     ''' Exact equality works because val_Ord holds copies of the same numbers. With repeated values,
     ''' the first match from position k is taken.
     ''' </summary>
-    Public Sub OrdenarTensionesPrincipales(ByRef val_Renamed() As Double, ByRef vect(,) As Double)
-        Dim n_Renamed As Short
+    Public Sub OrdenarTensionesPrincipales(ByRef valores() As Double, ByRef vect(,) As Double)
+        Dim n As Short
         Dim j As Short
         Dim k As Short
         Dim i As Short
@@ -230,19 +230,19 @@ Module TensPpales
         Dim val_Ord() As Double
         Dim vect_Ord(,) As Double
 
-        n_Renamed = UBound(val_Renamed)
-        val_Ord = CType(VB6.CopyArray(val_Renamed), Double())
+        n = UBound(valores)
+        val_Ord = CType(VB6.CopyArray(valores), Double())
         vect_Ord = CType(VB6.CopyArray(vect), Double(,))
         BubbleSort(val_Ord, True)
         k = 1
         Do
             ' Positions 1 to n - 1 are placed; the last one is then already right.
-            For i = k To n_Renamed
-                If val_Ord(k) = val_Renamed(i) Then
-                    temp = val_Renamed(i)
-                    val_Renamed(i) = val_Renamed(k)
-                    val_Renamed(k) = temp
-                    For j = 1 To n_Renamed
+            For i = k To n
+                If val_Ord(k) = valores(i) Then
+                    temp = valores(i)
+                    valores(i) = valores(k)
+                    valores(k) = temp
+                    For j = 1 To n
                         vect_Ord(j, k) = vect(j, i)
                         vect_Ord(j, i) = vect(j, k)
                     Next j
@@ -252,8 +252,8 @@ Module TensPpales
             k = k + 1
             ' vect is refreshed each pass so the next swap reads columns in their current order.
             vect = CType(VB6.CopyArray(vect_Ord), Double(,))
-        Loop While k < n_Renamed
-        val_Renamed = CType(VB6.CopyArray(val_Ord), Double())
+        Loop While k < n
+        valores = CType(VB6.CopyArray(val_Ord), Double())
     End Sub
 
     ''' <summary>
@@ -330,9 +330,9 @@ Module TensPpales
         Dim t As Double
         Dim phi As Double
 
-        Dim aMax As Double
+        Dim tolerance As Double
         Dim loopy As Integer
-        Dim isTaintedMetrix As Boolean
+        Dim isConverged As Boolean
 
         n = UBound(A, 1)
 
@@ -351,8 +351,8 @@ Module TensPpales
         ' Starts at zero, so the first convergence check compares against zero.
         ReDim rtnEigenvalues(n)
 
-        aMax = 0.0000001
-        isTaintedMetrix = False
+        tolerance = 0.0000001
+        isConverged = False
 
         For i = 1 To n
             For j = 1 To n
@@ -361,7 +361,7 @@ Module TensPpales
             Next j
         Next i
 
-        While Not (loopy > maxLoops Or isTaintedMetrix)
+        While Not (loopy > maxLoops Or isConverged)
             loopy = loopy + 1
 
             Mat_Jacobi_Find_Max(A, p, Q)
@@ -421,14 +421,14 @@ Module TensPpales
                 For j = 1 To n
                     ' Entries below 1e-7 in magnitude are set to exactly 0, so tiny eigenvector
                     ' components are reported as 0.
-                    If Math.Abs(RM(i, j)) < aMax Then RM(i, j) = 0
+                    If Math.Abs(RM(i, j)) < tolerance Then RM(i, j) = 0
                 Next j
             Next i
 
-            If (Math.Abs(rtnEigenvalues(1) - B(1, 1)) < aMax) Then
-                If (Math.Abs(rtnEigenvalues(2) - B(2, 2)) < aMax) Then
-                    If (Math.Abs(rtnEigenvalues(3) - B(3, 3)) < aMax) Then
-                        isTaintedMetrix = True
+            If (Math.Abs(rtnEigenvalues(1) - B(1, 1)) < tolerance) Then
+                If (Math.Abs(rtnEigenvalues(2) - B(2, 2)) < tolerance) Then
+                    If (Math.Abs(rtnEigenvalues(3) - B(3, 3)) < tolerance) Then
+                        isConverged = True
                     End If
                 End If
             End If
